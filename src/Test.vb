@@ -1,0 +1,6 @@
+''' <summary>
+''' This is an empty class with no members and no state.
+''' </summary>
+Public Class Test
+
+End Class
