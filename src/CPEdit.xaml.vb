@@ -1,6 +1,6 @@
 Imports TORRANOR.Framework.Core
 Imports Microsoft.Practices.Prism.Regions
-Imports Microsoft.Practices.Unity
+Imports Unity
 Imports TORTERIO.XMLStructure
 Imports System.Windows.Controls
 

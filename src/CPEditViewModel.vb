@@ -1,6 +1,6 @@
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.Domain.CPS
-Imports ISH.XMLStructure
+Imports TORTERIO.XMLStructure
 Imports TORRANOR.Framework.Core.ModuleLayers.CPS
 Imports TORRANOR.[Module].Verkabelung
 
@@ -10,7 +10,7 @@ Imports TORRANOR.[Module].Verkabelung
 Public Class CPEditViewModel
     Implements System.ComponentModel.INotifyPropertyChanged
 
-    Private m_ds As ISHDataSource
+    Private m_ds As TORTERIODataSource
     Private m_AppSpace As ApplicationSpace
     Private m_Connectionpoints As List(Of PIDXEntry)
 
@@ -75,7 +75,7 @@ Public Class CPEditViewModel
         End Set
     End Property
 
-    Public Sub New(ByVal ds As ISHDataSource, appSpace As ApplicationSpace)
+    Public Sub New(ByVal ds As TORTERIODataSource, appSpace As ApplicationSpace)
         m_ds = ds
         m_AppSpace = appSpace
     End Sub

@@ -107,7 +107,7 @@ Public Class ConnectionPointSelectorViewModel
         End Get
     End Property
 
-    Public Sub New(ByVal ds As ISH.XMLStructure.ISHDataSource)
+    Public Sub New(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource)
         m_ds = ds
         ' The command must exist before LoadMediumList runs, because setting Medium calls
         ' m_CommandSave.RaiseCanExecuteChanged.

@@ -1,12 +1,12 @@
 Imports TORTERIO
 Imports TORTERIO.XMLStructure
-Imports Microsoft.Windows.Controls
+Imports System.Windows.Controls
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.CPS
 Imports System.ComponentModel
 Imports System.Windows
 Imports System.Windows.Input
-Imports Microsoft.Practices.Unity
+Imports Unity
 
 ''' <summary>
 ''' Interaction logic for ConnectionPoints.xaml
@@ -38,7 +38,7 @@ Partial Public Class ConnectionPoints
     ''' Column names are compared in lower case, so hiding and relabelling do not depend on how the
     ''' data source spells them.
     ''' </summary>
-    Private Sub dgCP_AutoGeneratingColumn(ByVal sender As Object, ByVal e As Microsoft.Windows.Controls.DataGridAutoGeneratingColumnEventArgs) Handles dgCP.AutoGeneratingColumn
+    Private Sub dgCP_AutoGeneratingColumn(ByVal sender As Object, ByVal e As System.Windows.Controls.DataGridAutoGeneratingColumnEventArgs) Handles dgCP.AutoGeneratingColumn
         If e.PropertyName.ToLower = "id_old" _
             OrElse e.PropertyName.ToLower = "typeid" _
             OrElse e.PropertyName.ToLower = "uid" _

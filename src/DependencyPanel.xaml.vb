@@ -1,5 +1,5 @@
 Imports Microsoft.Practices.Prism.Regions
-Imports Microsoft.Practices.Unity
+Imports Unity
 Imports TORTERIO.XMLStructure
 Imports TORRANOR.Framework.Core
 Imports System.Windows.Controls.Primitives

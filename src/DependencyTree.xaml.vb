@@ -5,7 +5,7 @@ Imports System.Windows.Controls
 Imports System.Windows.Controls.Primitives
 Imports System.Windows.Media
 Imports TORTERIO.Wpf.Controls.VTreeView
-Imports Microsoft.Practices.Unity
+Imports Unity
 Imports Microsoft.Practices.Prism.Regions
 Imports TORRANOR.Framework.Core.Domain.CPS
 Imports TORRANOR.Framework.Core.ModuleLayers.CPS

@@ -1,9 +1,9 @@
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.Domain.CPS
-Imports ISH.Wpf.Controls.VTreeView
+Imports TORTERIO.Wpf.Controls.VTreeView
 Imports System.Data
-Imports ISH.XMLStructure
-Imports ISH.BLL
+Imports TORTERIO.XMLStructure
+Imports TORTERIO.BLL
 Imports TORRANOR.Framework.Core.ModuleLayers.CPS
 Imports Microsoft.Practices.Prism.Commands
 Imports TORRANOR.[Module].Verkabelung
@@ -16,7 +16,7 @@ Public Class DependencyTreeViewModel
 
     Private m_TreeData As TreeData
 
-    Private m_ds As ISHDataSource
+    Private m_ds As TORTERIODataSource
     Private m_AppSpace As ApplicationSpace
 
     Private m_Views As DataView
@@ -124,7 +124,7 @@ Public Class DependencyTreeViewModel
         End Get
     End Property
 
-    Public Sub New(ByVal ds As ISHDataSource, ByVal AppSpace As ApplicationSpace, treeData As TreeData)
+    Public Sub New(ByVal ds As TORTERIODataSource, ByVal AppSpace As ApplicationSpace, treeData As TreeData)
         m_ds = ds
         m_AppSpace = AppSpace
         m_TreeData = treeData

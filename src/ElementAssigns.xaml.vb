@@ -1,10 +1,10 @@
 Imports ISH.Wpf
 Imports CT = ISH.Wpf.Core.CommandTarget
 Imports Microsoft.Practices.Prism.Events
-Imports Microsoft.Practices.Unity
+Imports Unity
 Imports TORRANOR.Framework.Core
-Imports ISH.XMLStructure
-Imports ISH.PlugInLib
+Imports TORTERIO.XMLStructure
+Imports TORTERIO.PlugInLib
 
 ''' <summary>
 ''' A control to select system elements contained in a location.
@@ -20,7 +20,7 @@ Partial Public Class ElementAssigns
     ''' <param name="eventaggregator"></param>
     ''' <param name="ds"></param>
     ''' <param name="pm"></param>
-    Public Sub New(ByVal Container As IUnityContainer, ByVal eventaggregator As IEventAggregator, ByVal ds As ISHDataSource, ByVal pm As PlugInManager)
+    Public Sub New(ByVal Container As IUnityContainer, ByVal eventaggregator As IEventAggregator, ByVal ds As TORTERIODataSource, ByVal pm As PlugInManager)
         InitializeComponent()
         ' Resolving through the container lets Unity supply the view model's own dependencies.
         ' As the DataContext it becomes the binding source for the expander and the list

@@ -1,7 +1,7 @@
 Imports TORTERIO.PlugInLib
 Imports TORRANOR.Framework.Core
 Imports TORTERIO.XMLStructure
-Imports Microsoft.Practices.Unity
+Imports Unity
 Imports Microsoft.Practices.Prism.Commands
 Imports TORRANOR.Framework.Core.Events
 Imports Microsoft.Practices.Prism.Events

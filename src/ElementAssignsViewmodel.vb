@@ -2,9 +2,9 @@ Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.CPS
 Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Prism.Events
-Imports Microsoft.Practices.Unity
-Imports ISH.XMLStructure
-Imports ISH.PlugInLib
+Imports Unity
+Imports TORTERIO.XMLStructure
+Imports TORTERIO.PlugInLib
 Imports TORRANOR.Framework.Core.Events
 
 ''' <summary>
@@ -18,7 +18,7 @@ Public Class ElementAssignsViewModel
 
     Private m_CommandAssignments As DelegateCommand(Of Object)
 
-    Public Sub New(ByVal Container As IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As IEventAggregator, ByVal ds As ISHDataSource, ByVal pm As PlugInManager)
+    Public Sub New(ByVal Container As IUnityContainer, ByVal appSpace As ApplicationSpace, ByVal eventaggregator As IEventAggregator, ByVal ds As TORTERIODataSource, ByVal pm As PlugInManager)
         ' Created first, because RaiseCanExecuteChanged uses it and can be reached from the
         ' subscription below.
         m_CommandAssignments = New DelegateCommand(Of Object)(AddressOf OnAssignments, AddressOf OnCanAssignments)

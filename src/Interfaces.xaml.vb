@@ -1,4 +1,4 @@
-Imports Microsoft.Windows.Controls
+Imports System.Windows.Controls
 Imports TORTERIO
 Imports TORTERIO.XMLStructure
 Imports TORRANOR.Framework.Core
@@ -9,7 +9,7 @@ Imports TORRANOR.Framework.Core.PlanFileSpace
 Imports PlugInLib
 Imports System.Windows
 Imports System.Windows.Input
-Imports Microsoft.Practices.Unity
+Imports Unity
 
 ''' <summary>
 ''' Interaction logic for Interfaces.xaml
@@ -47,7 +47,7 @@ Partial Public Class Interfaces
         Me.DataContext = m_ViewModel
     End Sub
 
-    Private Sub dgCP_AutoGeneratingColumn(ByVal sender As Object, ByVal e As Microsoft.Windows.Controls.DataGridAutoGeneratingColumnEventArgs) Handles dgCP.AutoGeneratingColumn
+    Private Sub dgCP_AutoGeneratingColumn(ByVal sender As Object, ByVal e As System.Windows.Controls.DataGridAutoGeneratingColumnEventArgs) Handles dgCP.AutoGeneratingColumn
         ' Only Anzahl and Last can be edited in this grid.
         If e.PropertyName.ToLower <> "anzahl" _
             AndAlso e.PropertyName.ToLower <> "last" Then
@@ -73,7 +73,7 @@ Partial Public Class Interfaces
     Private Sub dgCP_CellEditEnding(sender As Object, e As DataGridCellEditEndingEventArgs) Handles dgCP.CellEditEnding
     End Sub
 
-    Private Sub dgCP_RowEditEnding(ByVal sender As Object, ByVal e As Microsoft.Windows.Controls.DataGridRowEditEndingEventArgs) Handles dgCP.RowEditEnding
+    Private Sub dgCP_RowEditEnding(ByVal sender As Object, ByVal e As System.Windows.Controls.DataGridRowEditEndingEventArgs) Handles dgCP.RowEditEnding
         If m_RowEditEnding Then Exit Sub
 
         m_RowEditEnding = True
@@ -141,7 +141,7 @@ Partial Public Class Interfaces
     End Sub
 
 #Region "Schnittstellen"
-    Private Sub dgIF_BeginningEdit(ByVal sender As Object, ByVal e As Microsoft.Windows.Controls.DataGridBeginningEditEventArgs) Handles dgIF.BeginningEdit
+    Private Sub dgIF_BeginningEdit(ByVal sender As Object, ByVal e As System.Windows.Controls.DataGridBeginningEditEventArgs) Handles dgIF.BeginningEdit
         ' BeginningEdit fires for each cell edited in a row, so only the first one in a row edit
         ' records the old values.
         If m_IFoldName Is Nothing AndAlso m_IFoldBeschr Is Nothing Then
@@ -150,7 +150,7 @@ Partial Public Class Interfaces
         End If
     End Sub
 
-    Private Sub dgIF_RowEditEnding(ByVal sender As Object, ByVal e As Microsoft.Windows.Controls.DataGridRowEditEndingEventArgs) Handles dgIF.RowEditEnding
+    Private Sub dgIF_RowEditEnding(ByVal sender As Object, ByVal e As System.Windows.Controls.DataGridRowEditEndingEventArgs) Handles dgIF.RowEditEnding
         Try
             DBLayerCPS.UpdateInterface(m_ds, m_IFoldName, m_IFoldBeschr, e.Row.Item)
             m_ViewModel.LoadInterfaces()
@@ -199,7 +199,7 @@ Partial Public Class Interfaces
     ''' Connected through the XAML attribute, not Handles. Passthrough is matched case-sensitively,
     ''' unlike the hidden columns.
     ''' </summary>
-    Private Sub dgTypes_AutoGeneratingColumn(ByVal sender As Object, ByVal e As Microsoft.Windows.Controls.DataGridAutoGeneratingColumnEventArgs)
+    Private Sub dgTypes_AutoGeneratingColumn(ByVal sender As Object, ByVal e As System.Windows.Controls.DataGridAutoGeneratingColumnEventArgs)
         If e.PropertyName.ToLower = "uid" _
             OrElse e.PropertyName.ToLower = "id" Then
             e.Cancel = True
@@ -215,7 +215,7 @@ Partial Public Class Interfaces
     ''' <summary>
     ''' Saved without a reload, so the grid keeps showing the edited values.
     ''' </summary>
-    Private Sub dgTypes_RowEditEnding(ByVal sender As Object, ByVal e As Microsoft.Windows.Controls.DataGridRowEditEndingEventArgs) Handles dgTypes.RowEditEnding
+    Private Sub dgTypes_RowEditEnding(ByVal sender As Object, ByVal e As System.Windows.Controls.DataGridRowEditEndingEventArgs) Handles dgTypes.RowEditEnding
         Try
             DBLayerCPS.UpdateTypeAssign(m_ds, e.Row.Item)
         Catch ex As Exception

@@ -1,7 +1,7 @@
 Imports System.Windows
 Imports System.Windows.Controls
 Imports System.Windows.Controls.Primitives
-Imports ISH.Wpf.Controls.VTreeView
+Imports TORTERIO.Wpf.Controls.VTreeView
 Imports TORRANOR.Framework.Core
 
 ''' <summary>
@@ -10,13 +10,13 @@ Imports TORRANOR.Framework.Core
 ''' <remarks></remarks>
 Partial Public Class LIEGTree
 
-    Private m_ds As ISH.XMLStructure.ISHDataSource
+    Private m_ds As TORTERIO.XMLStructure.TORTERIODataSource
     Private m_AppSpace As Framework.Core.ApplicationSpace
     Private m_RegionManager As Microsoft.Practices.Prism.Regions.IRegionManager
     Private m_ViewModel As LIEGTreeViewModel
-    Private m_Container As Microsoft.Practices.Unity.IUnityContainer
+    Private m_Container As Unity.IUnityContainer
 
-    Public Sub New(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal AppSpace As TORRANOR.Framework.Core.ApplicationSpace, container As Microsoft.Practices.Unity.IUnityContainer, ByVal regionManager As Microsoft.Practices.Prism.Regions.IRegionManager)
+    Public Sub New(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal AppSpace As TORRANOR.Framework.Core.ApplicationSpace, container As Unity.IUnityContainer, ByVal regionManager As Microsoft.Practices.Prism.Regions.IRegionManager)
         InitializeComponent()
         m_ds = ds
         m_AppSpace = AppSpace

@@ -2,8 +2,8 @@ Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.CPS
 Imports TORTERIO
 Imports TORTERIO.XMLStructure
-Imports Microsoft.Practices.Unity
-Imports Microsoft.Windows.Controls
+Imports Unity
+Imports System.Windows.Controls
 
 ''' <summary>
 ''' Media tab. Each finished row edit is saved at once.

@@ -1,7 +1,7 @@
 Imports TORRANOR.Framework.Core
-Imports ISH.XMLStructure
+Imports TORTERIO.XMLStructure
 Imports Microsoft.Practices.Prism.PubSubEvents
-Imports Microsoft.Practices.Unity
+Imports Unity
 Imports Microsoft.Practices.Prism
 Imports Microsoft.Practices.Prism.Regions
 Imports System.ComponentModel
@@ -12,7 +12,7 @@ Imports System.ComponentModel
 Partial Public Class MediumEdit
     Implements IDialogUIPart
 
-    Private m_ds As ISH.XMLStructure.ISHDataSource
+    Private m_ds As TORTERIO.XMLStructure.TORTERIODataSource
     Private m_AppSpace As TORRANOR.Framework.Core.ApplicationSpace
     Private m_RegionManager As Microsoft.Practices.Prism.Regions.IRegionManager
     Private m_Registry As IRegionViewRegistry
@@ -46,7 +46,7 @@ Partial Public Class MediumEdit
     ''' <param name="registry"></param>
     ''' <param name="container"></param>
     ''' <remarks></remarks>
-    Public Sub New(ByVal ds As ISH.XMLStructure.ISHDataSource, ByVal AppSpace As TORRANOR.Framework.Core.ApplicationSpace, ByVal regionmanager As IRegionManager, ByVal registry As IRegionViewRegistry, container As IUnityContainer)
+    Public Sub New(ByVal ds As TORTERIO.XMLStructure.TORTERIODataSource, ByVal AppSpace As TORRANOR.Framework.Core.ApplicationSpace, ByVal regionmanager As IRegionManager, ByVal registry As IRegionViewRegistry, container As IUnityContainer)
         InitializeComponent()
         m_ds = ds
         m_AppSpace = AppSpace

@@ -5,6 +5,7 @@ Imports TORRANOR.Framework.Core
 ''' rebuilding those callers.
 ''' </summary>
 Public Class Regions
+    Inherits TORRANOR.Framework.Core.Regions
 
     Public Const Verkabelung_Main As String = "Verkabelung_Main"
     Public Const CPEdit As String = "CPEdit"

@@ -15,7 +15,7 @@ Partial Public Class TORRANORElementAssign
     Private m_ds As TORTERIODataSource
 
 
-    Public Sub New(ByVal ds As TORTERIODataSource, ByVal appSpace As ApplicationSpace, ByVal Container As Microsoft.Practices.Unity.IUnityContainer)
+    Public Sub New(ByVal ds As TORTERIODataSource, ByVal appSpace As ApplicationSpace, ByVal Container As Unity.IUnityContainer)
 
         ' Dieser Aufruf ist erforderlich.
         InitializeComponent()

@@ -1,11 +1,11 @@
 Imports TORRANOR.Framework.Core
-Imports ISH.XMLStructure
+Imports TORTERIO.XMLStructure
 Imports Microsoft.Practices.Prism.Events
-Imports Microsoft.Practices.Unity
+Imports Unity
 Imports System.Windows.Controls
-Imports ISH.Wpf.Controls.VTreeView
+Imports TORTERIO.Wpf.Controls.VTreeView
 Imports ISH.ObjectLibrary
-Imports ISH.PlugInLib
+Imports TORTERIO.PlugInLib
 Imports TORRANOR.Framework.Core.Domain
 Imports TORRANOR.Framework.Core.Domain.CPS
 Imports TORRANOR.Framework.Core.PIDXData
@@ -18,7 +18,7 @@ Imports TORRANOR.Framework.Core.Plugins
 Public Class TORRANORElementAssignTreeViewModel
     Inherits ObjectTreeViewModel
 
-    Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As IUnityContainer, ByVal ds As ISHDataSource)
+    Public Sub New(ByVal eventaggregator As IEventAggregator, ByVal appSpace As ApplicationSpace, ByVal container As IUnityContainer, ByVal ds As TORTERIODataSource)
         MyBase.New(ds, appSpace, Nothing, eventaggregator, container)
     End Sub
 

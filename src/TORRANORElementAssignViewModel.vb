@@ -4,7 +4,7 @@ Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.Events
 Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Prism.Events
-Imports Microsoft.Practices.Unity
+Imports Unity
 Imports TORTERIO.XMLStructure
 Imports TORRANOR.Framework.Menu
 Imports TORRANOR.Framework.Core.ModuleLayers.CPS

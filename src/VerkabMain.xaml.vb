@@ -8,7 +8,7 @@ Imports TORTERIO
 Imports TORTERIO.XMLStructure
 Imports TORTERIO.Wpf.Controls.VTreeView
 Imports TORRANOR.Framework.Core.Domain.CPS
-Imports Microsoft.Practices.Unity
+Imports Unity
 Imports System.Windows
 Imports System.Windows.Media
 Imports System.Windows.Input

@@ -1,15 +1,15 @@
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.Domain.CPS
-Imports ISH
-Imports ISH.Wpf.Controls.VTreeView
+Imports TORTERIO
+Imports TORTERIO.Wpf.Controls.VTreeView
 Imports ISH.ISH2DEngine.ISHDocuments
 Imports ISH.ISH2DEngine.ISHGraphObjects
 Imports ISH.ISHGeometrics
-Imports ISH.XMLStructure
+Imports TORTERIO.XMLStructure
 Imports ISH.XMLStructure.XMLDocument
 Imports Microsoft.Practices.Prism.Events
-Imports Microsoft.Practices.Unity
-Imports Commands = Microsoft.Practices.Prism.Commands
+Imports Unity
+Imports Microsoft.Practices.Prism.Commands
 Imports System.ComponentModel
 Imports System.Threading
 Imports System.Timers
@@ -22,7 +22,7 @@ Public Class VerkabMainViewModel
 
 #Region "Members"
 
-    Private m_ds As ISHDataSource
+    Private m_ds As TORTERIODataSource
     Private m_Container As IUnityContainer
     Private m_AppSpace As ApplicationSpace
     Private m_EventAggregator As IEventAggregator
@@ -51,15 +51,15 @@ Public Class VerkabMainViewModel
     Private m_SelectedView As DataRowView
     Private m_ShowPassthrough As Boolean
 
-    Private m_CommandExpand As Commands.DelegateCommand(Of Object)
-    Private m_CommandNewView As Commands.DelegateCommand(Of Object)
-    Private m_CommandSaveView As Commands.DelegateCommand(Of Object)
-    Private m_CommandDisconnect As Commands.DelegateCommand(Of Object)
-    Private m_CommandDisconnectSingle As Commands.DelegateCommand(Of Object)
-    Private m_CommandEditMedium As Commands.DelegateCommand(Of Object)
-    Private m_CommandRemoveElement As Commands.DelegateCommand(Of Object)
-    Private m_CommandDrawPlan As Commands.DelegateCommand(Of Object)
-    Private m_CommandShowGrafik As Commands.DelegateCommand(Of Object)
+    Private m_CommandExpand As DelegateCommand(Of Object)
+    Private m_CommandNewView As DelegateCommand(Of Object)
+    Private m_CommandSaveView As DelegateCommand(Of Object)
+    Private m_CommandDisconnect As DelegateCommand(Of Object)
+    Private m_CommandDisconnectSingle As DelegateCommand(Of Object)
+    Private m_CommandEditMedium As DelegateCommand(Of Object)
+    Private m_CommandRemoveElement As DelegateCommand(Of Object)
+    Private m_CommandDrawPlan As DelegateCommand(Of Object)
+    Private m_CommandShowGrafik As DelegateCommand(Of Object)
     Private m_SuchText As String
     Private m_ActualElementDepth As Integer = 0
     ''' <summary>
@@ -335,55 +335,55 @@ Public Class VerkabMainViewModel
         End Set
     End Property
 
-    Public ReadOnly Property CommandExpand As Commands.DelegateCommand(Of Object)
+    Public ReadOnly Property CommandExpand As DelegateCommand(Of Object)
         Get
             Return m_CommandExpand
         End Get
     End Property
 
-    Public ReadOnly Property CommandNewView As Commands.DelegateCommand(Of Object)
+    Public ReadOnly Property CommandNewView As DelegateCommand(Of Object)
         Get
             Return m_CommandNewView
         End Get
     End Property
 
-    Public ReadOnly Property CommandSaveView As Commands.DelegateCommand(Of Object)
+    Public ReadOnly Property CommandSaveView As DelegateCommand(Of Object)
         Get
             Return m_CommandSaveView
         End Get
     End Property
 
-    Public ReadOnly Property CommandDisconnect As Commands.DelegateCommand(Of Object)
+    Public ReadOnly Property CommandDisconnect As DelegateCommand(Of Object)
         Get
             Return m_CommandDisconnect
         End Get
     End Property
 
-    Public ReadOnly Property CommandDisconnectSingle As Commands.DelegateCommand(Of Object)
+    Public ReadOnly Property CommandDisconnectSingle As DelegateCommand(Of Object)
         Get
             Return m_CommandDisconnectSingle
         End Get
     End Property
 
-    Public ReadOnly Property CommandEditMedium As Commands.DelegateCommand(Of Object)
+    Public ReadOnly Property CommandEditMedium As DelegateCommand(Of Object)
         Get
             Return m_CommandEditMedium
         End Get
     End Property
 
-    Public ReadOnly Property CommandRemoveElement As Commands.DelegateCommand(Of Object)
+    Public ReadOnly Property CommandRemoveElement As DelegateCommand(Of Object)
         Get
             Return m_CommandRemoveElement
         End Get
     End Property
 
-    Public ReadOnly Property CommandDrawPlan As Commands.DelegateCommand(Of Object)
+    Public ReadOnly Property CommandDrawPlan As DelegateCommand(Of Object)
         Get
             Return m_CommandDrawPlan
         End Get
     End Property
 
-    Public ReadOnly Property CommandShowGrafik As Commands.DelegateCommand(Of Object)
+    Public ReadOnly Property CommandShowGrafik As DelegateCommand(Of Object)
         Get
             Return m_CommandShowGrafik
         End Get
@@ -403,7 +403,7 @@ Public Class VerkabMainViewModel
 #End Region
 #Region "Constructor"
 
-    Public Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As ISHDataSource)
+    Public Sub New(eventaggregator As IEventAggregator, appSpace As ApplicationSpace, container As IUnityContainer, ds As TORTERIODataSource)
         m_Id = Guid.NewGuid.ToString
         m_ds = ds
         m_Container = container
@@ -416,15 +416,15 @@ Public Class VerkabMainViewModel
         ' always True, so it never blocks the composite.
         CType(m_AppSpace.GetCommand("TORRANOR_SelectInObjectTree"), Microsoft.Practices.Prism.Commands.CompositeCommand).RegisterCommand(command)
 
-        m_CommandExpand = New Commands.DelegateCommand(Of Object)(AddressOf OnExpand)
-        m_CommandNewView = New Commands.DelegateCommand(Of Object)(AddressOf OnNewView, AddressOf OnCanNewView)
-        m_CommandSaveView = New Commands.DelegateCommand(Of Object)(AddressOf OnSaveView, AddressOf OnCanSaveView)
-        m_CommandDisconnect = New Commands.DelegateCommand(Of Object)(AddressOf OnDisconnect, AddressOf OnCanDisconnect)
-        m_CommandDisconnectSingle = New Commands.DelegateCommand(Of Object)(AddressOf OnDisconnectSingle, AddressOf OnCanDisconnectSingle)
-        m_CommandEditMedium = New Commands.DelegateCommand(Of Object)(AddressOf OnEditMedium, AddressOf OnCanEditMedium)
-        m_CommandRemoveElement = New Commands.DelegateCommand(Of Object)(AddressOf OnRemoveElement, AddressOf OnCanRemoveElement)
-        m_CommandDrawPlan = New Commands.DelegateCommand(Of Object)(AddressOf OnDrawPlan, AddressOf OnCanDrawPlan)
-        m_CommandShowGrafik = New Commands.DelegateCommand(Of Object)(AddressOf OnShowGrafik, AddressOf OnCanShowGrafik)
+        m_CommandExpand = New DelegateCommand(Of Object)(AddressOf OnExpand)
+        m_CommandNewView = New DelegateCommand(Of Object)(AddressOf OnNewView, AddressOf OnCanNewView)
+        m_CommandSaveView = New DelegateCommand(Of Object)(AddressOf OnSaveView, AddressOf OnCanSaveView)
+        m_CommandDisconnect = New DelegateCommand(Of Object)(AddressOf OnDisconnect, AddressOf OnCanDisconnect)
+        m_CommandDisconnectSingle = New DelegateCommand(Of Object)(AddressOf OnDisconnectSingle, AddressOf OnCanDisconnectSingle)
+        m_CommandEditMedium = New DelegateCommand(Of Object)(AddressOf OnEditMedium, AddressOf OnCanEditMedium)
+        m_CommandRemoveElement = New DelegateCommand(Of Object)(AddressOf OnRemoveElement, AddressOf OnCanRemoveElement)
+        m_CommandDrawPlan = New DelegateCommand(Of Object)(AddressOf OnDrawPlan, AddressOf OnCanDrawPlan)
+        m_CommandShowGrafik = New DelegateCommand(Of Object)(AddressOf OnShowGrafik, AddressOf OnCanShowGrafik)
 
         ' True keeps a strong reference, so this subscription holds the view model alive.
         m_EventAggregator.GetEvent(Of Events.XmlDocChangedEvent)().Subscribe(AddressOf OnXmlDocChanged, True)

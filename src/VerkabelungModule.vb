@@ -2,7 +2,7 @@ Imports Microsoft.Practices.Prism.Commands
 Imports Microsoft.Practices.Prism.Events
 Imports Microsoft.Practices.Prism.Modularity
 Imports Microsoft.Practices.Prism.Regions
-Imports Microsoft.Practices.Unity
+Imports Unity
 Imports TORRANOR.Framework.Core
 Imports TORRANOR.Framework.Core.ModuleLayers.CPS
 Imports TORTERIO

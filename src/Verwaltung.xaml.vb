@@ -1,5 +1,5 @@
 Imports TORRANOR.Framework.Core
-Imports Microsoft.Practices.Unity
+Imports Unity
 
 ''' <summary>
 ''' Management dialog that hosts the interfaces, connection point and media tabs.
