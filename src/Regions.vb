@@ -12,6 +12,7 @@ Public Class Regions
     Public Const Dependency_DEPPanel As String = "Dependency_DEPPanel"
     Public Const DependencyTree As String = "DependencyTree"
     Public Const ElementAssigns As String = "ElementAssigns"
+    Public Const LIEGTree As String = "LIEGTree"
 
 
 End Class

@@ -97,6 +97,8 @@ Public Class VerkabelungModule
                     AddDependencyTree(e)
                 Case "ElementAssigns"
                     dManager.AddControlToRegionStatic(Of ElementAssigns, ElementAssignsViewModel)(e, m_AppSpace)
+                Case "LIEGTree"
+                    dManager.AddControlToRegionStatic(Of LIEGTree, LIEGTreeViewModel)(e, m_AppSpace)
             End Select
         Catch ex As Exception
             ' Errors are caught per region, so one failing region does not stop the others from
