@@ -84,5 +84,7 @@ Partial Public Class ConnectionPointSelector
     ''' </summary>
     Private Sub ConnectionPointSelector_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         CType(Me.DataContext, ConnectionPointSelectorViewModel).Medium = CType(Me.DataContext, ConnectionPointSelectorViewModel).Medium
+        trvSource.Data.AddRootItem(CType(Me.DataContext, ConnectionPointSelectorViewModel).Source)
+        trvSink.Data.AddRootItem(CType(Me.DataContext, ConnectionPointSelectorViewModel).Sink)
     End Sub
 End Class
