@@ -248,11 +248,16 @@ Public Class DependencyTreeViewModel
     End Function
 
     Private Sub RemoveNodesRecursive(ByVal Node As DependencyTreeNode)
-        ' Each node is unlinked from its parent and its connection is deleted for the current
-        ' view. The whole subtree follows.
-        Node.Parent.Children.Remove(Node)
+        ' Each node is unlinked from its parent, a root from the tree data, and its connection is
+        ' deleted for the current view. The whole subtree follows.
+        If Node.Parent Is Nothing Then
+            m_TreeData.RemoveNode(Node)
+        Else
+            Node.Parent.Children.Remove(Node)
+        End If
         DBLayerCPS.DeleteConnection(m_ds, m_SelectedViewID, Node.Parent, Node)
-        For Each n As TreeNode In Node.Children
+        ' A copy, since the recursion unlinks each child from this node's Children.
+        For Each n As TreeNode In Node.Children.ToList()
             RemoveNodesRecursive(n)
         Next
     End Sub
