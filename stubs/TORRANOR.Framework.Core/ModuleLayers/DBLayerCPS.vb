@@ -341,7 +341,7 @@ Namespace TORRANOR.Framework.Core.ModuleLayers.CPS
         End Function
 
         Public Shared Function SelectView(ds As TORTERIODataSource) As DataTable
-            Return Table("UID", AsGuid, "Name", "Schema_UID", AsGuid, "RootElementID")
+            Return SelectViews(ds)
         End Function
 
         Public Shared Function SelectViews(ds As TORTERIODataSource) As DataTable
