@@ -73,6 +73,7 @@ Public Class DependencyTreeViewModel
         End Get
         Set(ByVal value As DependencyTreeNode)
             m_SelectedNode = value
+            m_CommandRemoveNode.RaiseCanExecuteChanged()
             OnPropertyChangedInternal("SelectedNode")
         End Set
     End Property
@@ -150,6 +151,7 @@ Public Class DependencyTreeViewModel
             ' Clears the previous view's nodes first so they don't mix with the new ones.
             ' Nothing loads without TreeData.
             m_TreeData.ClearAll()
+            m_RootNodes.Clear()
             LoadTreeDataRecursive(m_SelectedViewID, Nothing)
         End If
     End Sub
@@ -182,6 +184,7 @@ Public Class DependencyTreeViewModel
                 LoadTreeDataRecursive(ViewID, TreeNode)
                 If Parent Is Nothing Then
                     m_TreeData.AddRootItem(TreeNode)
+                    m_RootNodes.Add(TreeNode)
                 Else
                     Parent.Children.Add(TreeNode)
                 End If
@@ -214,6 +217,7 @@ Public Class DependencyTreeViewModel
         ' For a Guid, Nothing means Guid.Empty, so an empty ID means the dialog produced no
         ' view.
         If s.ViewID <> Nothing Then
+            LoadViews()
             SelectedViewID = s.ViewID
         End If
     End Sub

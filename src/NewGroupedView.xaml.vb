@@ -149,13 +149,13 @@ Partial Public Class NewGroupedView
         ' Each selected field collects its distinct values in the order they first appear in the
         ' rows. These values become the groups at that level.
         For Each SelectedField As TORRANOR.Framework.Core.Domain.CPS.DependencyTreeNode In Me.trvFields.SelectedItems
-            If Not Me.m_Groups.ContainsKey(SelectedField.Name) Then
-                Me.m_Groups.Add(SelectedField.Name, New List(Of String))
+            If Not Me.m_Groups.ContainsKey(SelectedField.ID) Then
+                Me.m_Groups.Add(SelectedField.ID, New List(Of String))
             End If
 
             For Each Row As DataRow In Me.m_Elements.Rows
-                If Not Me.m_Groups(SelectedField.Name).Contains(CStr(Row(SelectedField.ID))) Then
-                    Me.m_Groups(SelectedField.Name).Add(CStr(Row(SelectedField.ID)))
+                If Not Me.m_Groups(SelectedField.ID).Contains(CStr(Row(SelectedField.ID))) Then
+                    Me.m_Groups(SelectedField.ID).Add(CStr(Row(SelectedField.ID)))
                 End If
             Next
         Next
@@ -208,7 +208,7 @@ Partial Public Class NewGroupedView
         While Node IsNot Nothing
             ' The part of NodeType after "GROUP_" is the column name. Single quotes are doubled so
             ' the value stays a literal in the DataTable.Select expression.
-            RowFilter &= Node.NodeType.Split("_"c)(1) & "='" & Node.Name.Replace("'", "''") & "' AND "
+            RowFilter &= Node.NodeType.Substring(Node.NodeType.IndexOf("_"c) + 1) & "='" & Node.Name.Replace("'", "''") & "' AND "
             Node = Node.Parent
         End While
 

@@ -197,11 +197,11 @@ Public Class VerkabMain
                     'Erstelle einen extra ElementNode Baum, um zu vermeiden, dass der eigentliche Baum vom ConnectionPoint-Selector manipuliert wird
                     Dim SourceElementNode As ElementNode
                     SourceElementNode = New ElementNode(ParentElement.ID, ParentElement.Name, ParentElement.ElementType, ParentElement.Parent.Peek, ParentElement.TypeUID, m_AppSpace, m_ds)
-                    m_ViewModel.BuildTree(SourceElementNode)
+                    m_ViewModel.BuildTree(SourceElementNode, True)
 
                     Dim SinkElementNode As ElementNode
                     SinkElementNode = New ElementNode(eNode.ID, eNode.Name, eNode.ElementType, eNode.Parent.Peek, eNode.TypeUID, m_AppSpace, m_ds)
-                    m_ViewModel.BuildTree(SinkElementNode)
+                    m_ViewModel.BuildTree(SinkElementNode, True)
 
                     conSelector.UIPart.ViewModel = vm
 
@@ -513,13 +513,13 @@ Public Class VerkabMain
     ''' <param name="e">SelectionChangedEventArgs</param>
     Private Sub PortVerkabelung_SelectionChanged(ByVal sender As Object, ByVal e As SelectionChangedEventArgs)
         ' Both menu items are recalculated on every selection change in either tree. They are
-        ' enabled only when a Connection node is selected.
+        ' enabled only when a cable (Medium) node is selected.
         cmnuDisconnectLeft.IsEnabled = False
-        If trvLeftTree.SelectedItem IsNot Nothing AndAlso TypeOf (trvLeftTree.SelectedItem) Is ElementNode AndAlso DirectCast(trvLeftTree.SelectedItem, ElementNode).ElementType = ElementType.Connection Then
+        If trvLeftTree.SelectedItem IsNot Nothing AndAlso TypeOf (trvLeftTree.SelectedItem) Is ElementNode AndAlso DirectCast(trvLeftTree.SelectedItem, ElementNode).ElementType = ElementType.Medium Then
             cmnuDisconnectLeft.IsEnabled = True
         End If
         cmnuDisconnectRight.IsEnabled = False
-        If trvRightTree.SelectedItem IsNot Nothing AndAlso TypeOf (trvRightTree.SelectedItem) Is ElementNode AndAlso DirectCast(trvRightTree.SelectedItem, ElementNode).ElementType = ElementType.Connection Then
+        If trvRightTree.SelectedItem IsNot Nothing AndAlso TypeOf (trvRightTree.SelectedItem) Is ElementNode AndAlso DirectCast(trvRightTree.SelectedItem, ElementNode).ElementType = ElementType.Medium Then
             cmnuDisconnectRight.IsEnabled = True
         End If
     End Sub
@@ -625,10 +625,10 @@ Public Class VerkabMain
     ''' <param name="TreeView">The Tree that contains the connection to disconnect</param>
     ''' <param name="Element">The element that is connected</param>
     Private Sub Disconnect(ByVal TreeView As VTreeView, ByVal Element As ElementNode)
-        ' Starts empty so that a non-Connection element skips everything below.
+        ' Starts empty so that a non-cable element skips everything below.
         Dim DeletedCPInstancesElements As New List(Of Guid)
 
-        If Element.ElementType = ElementType.Connection Then
+        If Element.ElementType = ElementType.Medium Then
             'If a connection wants to be deleted, the partner of the connection will be disconnected
             DeletedCPInstancesElements = DBLayerCPS.DeleteConnection(m_ds, New Guid(Element.ID))
         End If

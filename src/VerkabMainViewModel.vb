@@ -900,10 +900,10 @@ ElementDone:
     Private Sub SearchTree(Element As ElementNode)
 
         Dim PIDXEntry As PIDXEntry = DataElements.SelectElement(m_ds, New HID(Element.ID), "")
-        ' Candidates are lowercased, and SuchText is used as a Like pattern as typed.
+        ' Candidates and SuchText are lowercased, and SuchText is used as a Like pattern.
         ' Wildcards such as * and ? apply, and without them only a value equal to the whole
         ' text matches.
-        If (PIDXEntry IsNot Nothing AndAlso (PIDXEntry.HID.ToString.ToLower Like SuchText OrElse PIDXEntry.Name.ToLower Like SuchText OrElse PIDXEntry.SerialNr.ToLower Like SuchText)) OrElse Element.Name.ToLower Like SuchText OrElse Element.ID.ToLower Like SuchText Then
+        If (PIDXEntry IsNot Nothing AndAlso (PIDXEntry.HID.ToString.ToLower Like LCase(SuchText) OrElse PIDXEntry.Name.ToLower Like LCase(SuchText) OrElse PIDXEntry.SerialNr.ToLower Like LCase(SuchText))) OrElse Element.Name.ToLower Like LCase(SuchText) OrElse Element.ID.ToLower Like LCase(SuchText) Then
 
             ExpandFromRoot(Element)
 
@@ -1104,12 +1104,13 @@ ElementDone:
     End Function
 
     ''' <summary>
-    ''' Returns the direct connection-point children whose GUID is in CPIDs. It returns Nothing
-    ''' for a missing element or a node of another type.
+    ''' For an interface, returns its connection-point children whose GUID is in CPIDs; for an
+    ''' element, all connection points of its interfaces. It returns Nothing for a missing
+    ''' element or a node of another type.
     ''' </summary>
     Public Function GetDisconnectedCPs(CPIDs As List(Of Guid), Element As ElementNode) As List(Of ElementNode)
         If Element IsNot Nothing Then
-            If Element.ElementType = ElementType.Interface OrElse Element.ElementType = ElementType.Element Then
+            If Element.ElementType = ElementType.Interface Then
                 Dim CPEntries As New List(Of ElementNode)
                 For Each CPEntry As ElementNode In Element.Children
                     If CPEntry.ElementType = ElementType.ConnectionPoint AndAlso CPIDs.Contains(New Guid(CPEntry.ID)) Then

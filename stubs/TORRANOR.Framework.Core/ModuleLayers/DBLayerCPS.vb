@@ -206,7 +206,7 @@ Namespace TORRANOR.Framework.Core.ModuleLayers.CPS
         End Function
 
         Public Shared Function SelectMedien(ds As TORTERIODataSource) As DataTable
-            Return Table("UID", AsGuid, "Name", "EDIT_ID", AsGuid, "EDIT_UID", AsGuid)
+            Return Table("UID", AsGuid, "Name", "EDIT_ID", AsGuid, "Edit_UID", AsGuid)
         End Function
 
         Public Shared Sub UpdateMedium(ds As TORTERIODataSource, row As DataRowView)
