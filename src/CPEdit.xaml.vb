@@ -67,8 +67,10 @@ Partial Public Class CPEdit
     Private Sub lstInterfaces_SelectionChanged(ByVal sender As System.Object, ByVal e As System.Windows.Controls.SelectionChangedEventArgs)
         m_ViewModel.SelectedInterface = CType(Me.lstInterfaces.SelectedItem, System.Data.DataRowView)
         Me.tabCP.ItemsSource = m_ViewModel.Connectionpoints
-        ' CreateOEP needs a generated TabItem for each entry. If containers are not generated yet,
-        ' no panels are built here and CPEdit_Loaded builds them instead.
+        ' CreateOEP needs a generated TabItem for each entry. The layout pass generates the tabs
+        ' for the new list at once; before the control is loaded it cannot, no panels are built
+        ' here and CPEdit_Loaded builds them instead.
+        Me.tabCP.UpdateLayout()
         If Me.tabCP.ItemContainerGenerator.Status = Windows.Controls.Primitives.GeneratorStatus.ContainersGenerated Then
             If Me.tabCP.Items.Count > 0 Then
                 For Each item As PIDXEntry In Me.tabCP.Items

@@ -48,8 +48,9 @@ Public Class ConnectionPointSelectorViewModel
             m_Medium = value
             OnPropertyChanged("Medium")
             ' A new medium re-filters both trees and clears the chosen points, since earlier
-            ' picks may not support it. This only runs once Source and Sink are both set.
-            If Source IsNot Nothing AndAlso Sink IsNot Nothing Then
+            ' picks may not support it. This only runs for a medium once Source and Sink are both
+            ' set; without a medium, save stays disabled.
+            If m_Medium IsNot Nothing AndAlso Source IsNot Nothing AndAlso Sink IsNot Nothing Then
                 HideCP(Source)
                 HideCP(Sink)
                 SourceCP = Nothing

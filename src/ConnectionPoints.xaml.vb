@@ -85,10 +85,11 @@ Partial Public Class ConnectionPoints
     End Sub
 
     ''' <summary>
-    ''' Each finished row is saved at once and the list reloaded from storage. A failed save is only
-    ''' reported; the row edit is not cancelled.
+    ''' Each finished row is saved at once and the list reloaded from storage; a row edit cancelled
+    ''' with Escape saves nothing. A failed save is only reported; the row edit is not cancelled.
     ''' </summary>
     Private Sub dgCP_RowEditEnding(ByVal sender As Object, ByVal e As DataGridRowEditEndingEventArgs) Handles dgCP.RowEditEnding
+        If e.EditAction = DataGridEditAction.Cancel Then Exit Sub
         Try
             DBLayerCPS.UpdateConnectionPoint(m_ds, e.Row.Item, m_AppSpace)
             m_ViewModel.LoadConnectionPoints()

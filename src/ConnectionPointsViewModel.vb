@@ -181,8 +181,8 @@ Public Class ConnectionPointsViewModel
     End Sub
 
     Private Function OnCanMediumAssign(param As Object) As Boolean
-        ' Only checks that a point is selected.
-        Return SelectedCP IsNot Nothing
+        ' A point is selected and stored: a new row has no UID yet.
+        Return SelectedCP IsNot Nothing AndAlso Not IsDBNull(SelectedCP("UID"))
     End Function
 
     ' Medium dem Leistungspunkt entfernen

@@ -30,7 +30,7 @@ Partial Public Class DependencyTree
 
     Private Sub DependencyTree_Loaded(ByVal sender As Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
         ' The view model is built on Loaded because it needs trvDependencies.Data. Before that,
-        ' m_ViewModel is Nothing, and a drop throws inside the caught block.
+        ' m_ViewModel is Nothing, and a drop throws inside the caught block, which reports it.
         m_ViewModel = New DependencyTreeViewModel(m_ds, Me.m_AppSpace, Me.trvDependencies.Data)
         Me.DataContext = m_ViewModel
     End Sub
@@ -66,6 +66,9 @@ Partial Public Class DependencyTree
                     NewNode = New DependencyTreeNode(node.ID, node.Name, parent, m_AppSpace, m_ds, "LIEG")
                 End If
                 If Not NewNode Is Nothing Then
+                    ' The connection is stored first (a root with a Nothing parent), so a failed
+                    ' store adds no node to the tree.
+                    DBLayerCPS.AddConnection(m_ds, m_ViewModel.SelectedViewID, parent, NewNode)
                     If parent Is Nothing Then
                         'top level Item
                         trvDependencies.Data.AddRootItem(NewNode)
@@ -77,14 +80,10 @@ Partial Public Class DependencyTree
                         ' The parent's children are refreshed so the new child appears.
                         trvDependencies.Data.UpdateChildren(parent)
                     End If
-                    ' A root is stored with a Nothing parent. Any exception in this handler is
-                    ' caught and ignored, so the tree can already show a node when this call
-                    ' fails.
-                    DBLayerCPS.AddConnection(m_ds, m_ViewModel.SelectedViewID, parent, NewNode)
                 End If
             End If
         Catch ex As Exception
-
+            TORTERIO.LogHandler.ShowError(GetType(DependencyTree), "Fehler beim Hinzufügen des Elements zur Ansicht.", ex)
         End Try
     End Sub
 

@@ -50,6 +50,7 @@ Public Class DependencyTreeViewModel
         End Get
         Set(ByVal value As DataRowView)
             m_SelectedView = value
+            m_CommandSaveView.RaiseCanExecuteChanged()
             OnPropertyChangedInternal("SelectedView")
         End Set
     End Property
@@ -233,7 +234,7 @@ Public Class DependencyTreeViewModel
     End Sub
 
     Private Function OnCanSaveView(param As Object) As Boolean
-        Return True
+        Return SelectedView IsNot Nothing
     End Function
 
     Private Sub OnRemoveNode(param As Object)

@@ -82,7 +82,7 @@ Public Class ElementAssignsListViewModel
             Case "TORRANOR_Object_Edit", "TORRANOR_Object_View"
                 If TypeOf e.Param Is SingleEntryCommandParameter Then
                     If CType(e.Param, SingleEntryCommandParameter).PIDXEntry IsNot Nothing Then
-                        m_SelectedElement = CType(e.Param, SingleEntryCommandParameter).PIDXEntry
+                        SelectedElement = CType(e.Param, SingleEntryCommandParameter).PIDXEntry
                     End If
                 End If
                 QueryAssignedElements()

@@ -74,7 +74,7 @@ Partial Public Class Interfaces
     End Sub
 
     Private Sub dgCP_RowEditEnding(ByVal sender As Object, ByVal e As System.Windows.Controls.DataGridRowEditEndingEventArgs) Handles dgCP.RowEditEnding
-        If m_RowEditEnding Then Exit Sub
+        If m_RowEditEnding OrElse e.EditAction = DataGridEditAction.Cancel Then Exit Sub
 
         m_RowEditEnding = True
         Try
@@ -152,8 +152,10 @@ Partial Public Class Interfaces
 
     Private Sub dgIF_RowEditEnding(ByVal sender As Object, ByVal e As System.Windows.Controls.DataGridRowEditEndingEventArgs) Handles dgIF.RowEditEnding
         Try
-            DBLayerCPS.UpdateInterface(m_ds, m_IFoldName, m_IFoldBeschr, e.Row.Item)
-            m_ViewModel.LoadInterfaces()
+            If e.EditAction = DataGridEditAction.Commit Then
+                DBLayerCPS.UpdateInterface(m_ds, m_IFoldName, m_IFoldBeschr, e.Row.Item)
+                m_ViewModel.LoadInterfaces()
+            End If
         Catch ex As Exception
             LogHandler.ShowError(GetType(Interfaces), "Fehler beim Speichern der Schnittstelle.", ex)
         End Try
@@ -213,9 +215,11 @@ Partial Public Class Interfaces
     End Sub
 
     ''' <summary>
-    ''' Saved without a reload, so the grid keeps showing the edited values.
+    ''' Saved without a reload, so the grid keeps showing the edited values. A cancelled row edit
+    ''' saves nothing.
     ''' </summary>
     Private Sub dgTypes_RowEditEnding(ByVal sender As Object, ByVal e As System.Windows.Controls.DataGridRowEditEndingEventArgs) Handles dgTypes.RowEditEnding
+        If e.EditAction = DataGridEditAction.Cancel Then Exit Sub
         Try
             DBLayerCPS.UpdateTypeAssign(m_ds, e.Row.Item)
         Catch ex As Exception

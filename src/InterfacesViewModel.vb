@@ -221,7 +221,9 @@ Public Class InterfacesViewModel
     End Sub
 
     Private Function OnCanTypeAssign(ByVal param As Object) As Boolean
-        Return Not SelectedInterface Is Nothing
+        Return Not SelectedInterface Is Nothing AndAlso
+               Not IsDBNull(SelectedInterface.Item("Name")) AndAlso
+               Not IsDBNull(SelectedInterface.Item("Beschreibung"))
     End Function
 
     Private Sub OnCPAssign(ByVal param As Object)

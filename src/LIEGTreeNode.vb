@@ -93,6 +93,7 @@ Public Class LIEGTreeNode
     Public Sub New(ID As String, Name As String, Parent As LIEGTreeNode, appSpace As Framework.Core.ApplicationSpace, ds As TORTERIO.XMLStructure.TORTERIODataSource)
         Me.m_ID = ID
         Me.Name = Name
+        m_Parent = Parent
         m_AppSpace = appSpace
         m_ds = ds
     End Sub

@@ -67,9 +67,10 @@ Public Class Medien
 
     Private Sub dgMedien_RowEditEnding(sender As Object, e As DataGridRowEditEndingEventArgs) Handles dgMedien.RowEditEnding
 
+        If e.EditAction = DataGridEditAction.Cancel Then Exit Sub
         Try
-            ' Saves the row, then reloads so the grid shows the stored state. Failures are shown
-            ' to the user and not rethrown.
+            ' Saves the finished row, then reloads so the grid shows the stored state. Failures are
+            ' shown to the user and not rethrown.
             DBLayerCPS.UpdateMedium(m_ds, e.Row.Item)
             m_ViewModel.LoadMedien()
         Catch ex As Exception

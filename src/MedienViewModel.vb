@@ -145,7 +145,7 @@ Public Class MedienViewModel
     End Sub
 
     Private Function OnCanCPAssign(ByVal param As Object)
-        Return Not SelectedMedium Is Nothing
+        Return Not SelectedMedium Is Nothing AndAlso Not IsDBNull(SelectedMedium.Item("UID"))
     End Function
 
     Private Sub OnDeleteMedium(ByVal param As Object)

@@ -146,16 +146,16 @@ Partial Public Class NewGroupedView
     Private Sub GetGroups()
         Me.m_Groups = New Dictionary(Of String, List(Of String))
 
-        ' Each selected field collects its distinct values in the order they first appear in the
-        ' rows. These values become the groups at that level.
+        ' Each selected field collects its distinct values, as text, in the order they first appear
+        ' in the rows. These values become the groups at that level; DBNull gives an empty value.
         For Each SelectedField As TORRANOR.Framework.Core.Domain.CPS.DependencyTreeNode In Me.trvFields.SelectedItems
             If Not Me.m_Groups.ContainsKey(SelectedField.ID) Then
                 Me.m_Groups.Add(SelectedField.ID, New List(Of String))
             End If
 
             For Each Row As DataRow In Me.m_Elements.Rows
-                If Not Me.m_Groups(SelectedField.ID).Contains(CStr(Row(SelectedField.ID))) Then
-                    Me.m_Groups(SelectedField.ID).Add(CStr(Row(SelectedField.ID)))
+                If Not Me.m_Groups(SelectedField.ID).Contains(Row(SelectedField.ID).ToString) Then
+                    Me.m_Groups(SelectedField.ID).Add(Row(SelectedField.ID).ToString)
                 End If
             Next
         Next
@@ -198,8 +198,9 @@ Partial Public Class NewGroupedView
     End Sub
 
     ''' <summary>
-    ''' Walks from the given group node to the root and adds one condition per level. For the value
-    ''' "B" under "A" this gives "F2='B' AND F1='A'". Requires at least one group node, because the
+    ''' Walks from the given group node to the root and adds one condition per level. Each field is
+    ''' compared as text, DBNull as an empty value, as GetGroups reads it: for the value "B" under
+    ''' "A", F2 as text = 'B' AND F1 as text = 'A'. Requires at least one group node, because the
     ''' trailing " AND " (five characters) is cut off.
     ''' </summary>
     Private Function GetRowFilterForGroup(Node As TORRANOR.Framework.Core.Domain.CPS.DependencyTreeNode) As String
@@ -208,7 +209,7 @@ Partial Public Class NewGroupedView
         While Node IsNot Nothing
             ' The part of NodeType after "GROUP_" is the column name. Single quotes are doubled so
             ' the value stays a literal in the DataTable.Select expression.
-            RowFilter &= Node.NodeType.Substring(Node.NodeType.IndexOf("_"c) + 1) & "='" & Node.Name.Replace("'", "''") & "' AND "
+            RowFilter &= "ISNULL(Convert(" & Node.NodeType.Substring(Node.NodeType.IndexOf("_"c) + 1) & ", 'System.String'), '')='" & Node.Name.Replace("'", "''") & "' AND "
             Node = Node.Parent
         End While
 
@@ -256,15 +257,11 @@ Partial Public Class NewGroupedView
     End Sub
 
     Private Sub trvFields_SelectionChanged(sender As Object, e As SelectionChangedEventArgs)
-        ' This handler only enables OK and never disables it.
-        If Me.trvFields.SelectedItems.Count > 0 AndAlso (Me.txtName.Text <> String.Empty) Then
-            cmdOK.IsEnabled = True
-        End If
+        ' OK is enabled only while at least one field is selected and a name is entered.
+        cmdOK.IsEnabled = Me.trvFields.SelectedItems.Count > 0 AndAlso (Me.txtName.Text <> String.Empty)
     End Sub
 
     Private Sub txtName_TextChanged(sender As Object, e As TextChangedEventArgs)
-        If Me.trvFields.SelectedItems.Count > 0 AndAlso (Me.txtName.Text <> String.Empty) Then
-            cmdOK.IsEnabled = True
-        End If
+        cmdOK.IsEnabled = Me.trvFields.SelectedItems.Count > 0 AndAlso (Me.txtName.Text <> String.Empty)
     End Sub
 End Class

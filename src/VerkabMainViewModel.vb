@@ -839,6 +839,14 @@ ElementDone:
     ''' an interface of the same name is hidden at any level.
     ''' </summary>
     Public Sub ChangeDetailLevel(oldLevel As Integer, newLevel As Integer, Element As ElementNode)
+        ' A change by more than one level is made one level at a time, so media, points and
+        ' interfaces are hidden and shown again in the same order as by single steps.
+        If Math.Abs(newLevel - oldLevel) > 1 Then
+            Dim stepLevel As Integer = oldLevel + Math.Sign(newLevel - oldLevel)
+            ChangeDetailLevel(oldLevel, stepLevel, Element)
+            ChangeDetailLevel(stepLevel, newLevel, Element)
+            Exit Sub
+        End If
 
         ' Aktuelles Element deaktivieren
         If Not Element.Name.ToLower Like "*standard*" Then
@@ -1178,11 +1186,14 @@ ElementDone:
             'Finde getrennten Knoten
             disCPs = GetDisconnectedCPs(RemovdeConnections, unLoesKn)
 
-            'Baume der getrennten Knoten erneuern
-            For Each disCP As ElementNode In disCPs
-                BuildChildrenTree(disCP)
-                TreeData.UpdateChildren(disCP)
-            Next
+            ' Without a parent interface there are no freed points to rebuild.
+            If disCPs IsNot Nothing Then
+                'Baume der getrennten Knoten erneuern
+                For Each disCP As ElementNode In disCPs
+                    BuildChildrenTree(disCP)
+                    TreeData.UpdateChildren(disCP)
+                Next
+            End If
 
             'Aufgeklappten Eltern-Knoten erneuern
             toExpand.IsExpanded = True
@@ -1347,7 +1358,9 @@ ElementDone:
         Dim Points As PointF() = GetPoints(Base)
         ' A polygon needs at least two points.
         If Points IsNot Nothing AndAlso Points.Length > 1 Then
-            g.DrawPolygon(New Pen(Brush, Width), Points)
+            Using p As New Pen(Brush, Width)
+                g.DrawPolygon(p, Points)
+            End Using
         End If
     End Sub
 
@@ -1403,7 +1416,9 @@ ElementDone:
         End If
 
         If Points.Count > 0 Then
-            g.DrawLines(New Pen(Brush, Width), Points.ToArray)
+            Using p As New Pen(Brush, Width)
+                g.DrawLines(p, Points.ToArray)
+            End Using
         End If
     End Sub
 
@@ -1419,7 +1434,9 @@ ElementDone:
         Dim DrawPoints As PointF() = XMLDoc.CurrentXMLDoc.GraphDoc.TransformPoints(Points.ToArray)
 
         If DrawPoints.Count > 0 Then
-            g.DrawLines(New Pen(Brush, Width), DrawPoints)
+            Using p As New Pen(Brush, Width)
+                g.DrawLines(p, DrawPoints)
+            End Using
         End If
     End Sub
 

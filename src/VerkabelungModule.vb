@@ -86,7 +86,7 @@ Public Class VerkabelungModule
                 Case Regions.ObjectTreeContextMenu
                     ' The separator depends on the reports command, while the menu item below is
                     ' the delete-instance command.
-                    If m_AppSpace.CanCommandExecute(m_AppSpace.GetCommand(Commands.Verkabelung_Reports).Id, Nothing) Then
+                    If m_AppSpace.GetCommand(Commands.Verkabelung_Reports) IsNot Nothing AndAlso m_AppSpace.CanCommandExecute(m_AppSpace.GetCommand(Commands.Verkabelung_Reports).Id, Nothing) Then
                         Dim sep As Separator = New Separator
                         e.Region.Add(sep)
                     End If
@@ -510,7 +510,7 @@ Public Class VerkabelungModule
             End Select
 
         Catch ex As Exception
-
+            LogHandler.LogError(GetType(VerkabelungModule), ex.ToString, ex)
         End Try
     End Sub
 
