@@ -86,7 +86,8 @@ Public Class VerkabelungModule
                 Case Regions.ObjectTreeContextMenu
                     ' The separator depends on the reports command, while the menu item below is
                     ' the delete-instance command.
-                    If m_AppSpace.GetCommand(Commands.Verkabelung_Reports) IsNot Nothing AndAlso m_AppSpace.CanCommandExecute(m_AppSpace.GetCommand(Commands.Verkabelung_Reports).Id, Nothing) Then
+                    Dim reports As UICommand = m_AppSpace.GetCommand(Commands.Verkabelung_Reports)
+                    If reports IsNot Nothing AndAlso m_AppSpace.CanCommandExecute(reports.Id, Nothing) Then
                         Dim sep As Separator = New Separator
                         e.Region.Add(sep)
                     End If
