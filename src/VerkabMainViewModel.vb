@@ -618,7 +618,7 @@ ElementDone:
                 ' Hiding happens during the build, so a rebuilt subtree matches the current
                 ' level. Level 1 hides media, level 2 hides connection points, and level 3
                 ' hides interfaces. CPSelect builds never hide anything.
-                If Level >= 3 AndAlso Not CPSelect Then
+                If Level >= DetailLevel.Ohne_Schnittstellen AndAlso Not CPSelect Then
                     DisableElement(Element)
                 End If
             Case ElementType.ConnectionPoint
@@ -643,7 +643,7 @@ ElementDone:
                     Next
 
                 End If
-                If Level >= 2 AndAlso Not CPSelect Then
+                If Level >= DetailLevel.Ohne_Verbindungspunkte AndAlso Not CPSelect Then
                     DisableElement(Element)
                 End If
             Case ElementType.Medium
@@ -689,7 +689,7 @@ ElementDone:
                     End If
                 End If
 
-                If Level >= 1 AndAlso Not CPSelect Then
+                If Level >= DetailLevel.Ohne_Medien AndAlso Not CPSelect Then
                     DisableElement(Element)
                 End If
         End Select
@@ -854,19 +854,19 @@ ElementDone:
             ' root element, whose Peek is Nothing.
             If Element.ElementType = ElementType.Interface AndAlso Element.Parent.Peek.ElementType = ElementType.Interface AndAlso Element.Name = Element.Parent.Peek.Name AndAlso Not m_DisabledChildren.Contains(Element) Then
                 DisableElement(Element)
-            ElseIf Element.ElementType = ElementType.Interface AndAlso Element.Parent.Peek.ElementType = ElementType.Interface AndAlso m_DisabledChildren.Contains(Element) AndAlso oldLevel < 3 Then
+            ElseIf Element.ElementType = ElementType.Interface AndAlso Element.Parent.Peek.ElementType = ElementType.Interface AndAlso m_DisabledChildren.Contains(Element) AndAlso oldLevel < DetailLevel.Ohne_Schnittstellen Then
                 EnableElement(Element)
-            ElseIf Element.ElementType = ElementType.Medium AndAlso oldLevel < 1 AndAlso newLevel = 1 Then
+            ElseIf Element.ElementType = ElementType.Medium AndAlso oldLevel < DetailLevel.Ohne_Medien AndAlso newLevel = DetailLevel.Ohne_Medien Then
                 DisableElement(Element)
-            ElseIf Element.ElementType = ElementType.Medium AndAlso oldLevel = 1 AndAlso newLevel < 1 Then
+            ElseIf Element.ElementType = ElementType.Medium AndAlso oldLevel = DetailLevel.Ohne_Medien AndAlso newLevel < DetailLevel.Ohne_Medien Then
                 EnableElement(Element)
-            ElseIf Element.ElementType = ElementType.ConnectionPoint AndAlso oldLevel < 2 AndAlso newLevel = 2 Then
+            ElseIf Element.ElementType = ElementType.ConnectionPoint AndAlso oldLevel < DetailLevel.Ohne_Verbindungspunkte AndAlso newLevel = DetailLevel.Ohne_Verbindungspunkte Then
                 DisableElement(Element)
-            ElseIf Element.ElementType = ElementType.ConnectionPoint AndAlso oldLevel = 2 AndAlso newLevel < 2 Then
+            ElseIf Element.ElementType = ElementType.ConnectionPoint AndAlso oldLevel = DetailLevel.Ohne_Verbindungspunkte AndAlso newLevel < DetailLevel.Ohne_Verbindungspunkte Then
                 EnableElement(Element)
-            ElseIf Element.ElementType = ElementType.Interface AndAlso oldLevel < 3 AndAlso newLevel = 3 Then
+            ElseIf Element.ElementType = ElementType.Interface AndAlso oldLevel < DetailLevel.Ohne_Schnittstellen AndAlso newLevel = DetailLevel.Ohne_Schnittstellen Then
                 DisableElement(Element)
-            ElseIf Element.ElementType = ElementType.Interface AndAlso oldLevel = 3 AndAlso newLevel < 3 AndAlso Element.Parent.Peek.ElementType <> ElementType.Interface Then
+            ElseIf Element.ElementType = ElementType.Interface AndAlso oldLevel = DetailLevel.Ohne_Schnittstellen AndAlso newLevel < DetailLevel.Ohne_Schnittstellen AndAlso Element.Parent.Peek.ElementType <> ElementType.Interface Then
                 EnableElement(Element)
             End If
         End If
