@@ -1018,10 +1018,10 @@ ElementDone:
 
     Private Sub OnDisconnect(param As Object)
         ' Speichert die Anzahl entfernter Verbindungen
-        Dim RemovdeConnections As List(Of Guid) = New List(Of Guid)
+        Dim RemovedConnections As List(Of Guid) = New List(Of Guid)
 
         'Medium löschen
-        RemovdeConnections = ModuleLayers.CPS.DBLayerCPS.DisconnectElement(m_ds, SelectedElement.ID)
+        RemovedConnections = ModuleLayers.CPS.DBLayerCPS.DisconnectElement(m_ds, SelectedElement.ID)
 
         'Unlöslicher Knoten (sofern vorhanden)
         Dim unLoesKn As ElementNode
@@ -1032,9 +1032,9 @@ ElementDone:
         'Sämtliche Verbindungspunkte, die mit dem Knoten vorher verbunden waren (also die einfach nur getrennt werden)
         Dim disCPs As List(Of ElementNode)
 
-        If RemovdeConnections IsNot Nothing AndAlso RemovdeConnections.Count > 0 Then
+        If RemovedConnections IsNot Nothing AndAlso RemovedConnections.Count > 0 Then
             'Entfernte Verbindungen aus der Liste der verbundenen Knoten entfernen
-            For Each connectionID As Guid In RemovdeConnections
+            For Each connectionID As Guid In RemovedConnections
                 ' The freed IDs must leave every CPList before rebuilding. Otherwise BuildTree
                 ' would skip those points as already shown.
                 For Each treedataValue In CPList.Values
@@ -1049,7 +1049,7 @@ ElementDone:
             unLoesKn = GetParentInterface(SelectedElement)
 
             'Finde getrennten Knoten
-            disCPs = GetDisconnectedCPs(RemovdeConnections, unLoesKn)
+            disCPs = GetDisconnectedCPs(RemovedConnections, unLoesKn)
 
             ' Rebuilds only the subtrees of the points that were freed.
             If disCPs IsNot Nothing Then
@@ -1155,11 +1155,11 @@ ElementDone:
 
     Private Sub OnDisconnectSingle(param As Object)
         ' Speichert die Anzahl entfernter Verbindungen
-        Dim RemovdeConnections As List(Of Guid) = New List(Of Guid)
+        Dim RemovedConnections As List(Of Guid) = New List(Of Guid)
 
         'Einfache Verbindung trennen
         If SelectedElement.ElementType = ElementType.Medium Then
-            RemovdeConnections = ModuleLayers.CPS.DBLayerCPS.DeleteConnection(m_ds, New Guid(SelectedElement.ID))
+            RemovedConnections = ModuleLayers.CPS.DBLayerCPS.DeleteConnection(m_ds, New Guid(SelectedElement.ID))
         End If
 
         'Unlöslicher Knoten (sofern bei Löschung vorhanden)
@@ -1169,10 +1169,10 @@ ElementDone:
         'Sämtliche Verbindungspunkte, die mit dem Knoten vorher verbunden waren (also die einfach nur getrennt werden)
         Dim disCPs As List(Of ElementNode)
 
-        If RemovdeConnections IsNot Nothing AndAlso RemovdeConnections.Count > 0 Then
+        If RemovedConnections IsNot Nothing AndAlso RemovedConnections.Count > 0 Then
             ' Same order as in OnDisconnect: IDs leave every CPList before the affected points
             ' are rebuilt.
-            For Each connectionID As Guid In RemovdeConnections
+            For Each connectionID As Guid In RemovedConnections
                 For Each treedataValue In CPList.Values
                     treedataValue.Remove(connectionID)
                 Next
@@ -1184,7 +1184,7 @@ ElementDone:
             unLoesKn = GetParentInterface(SelectedElement)
 
             'Finde getrennten Knoten
-            disCPs = GetDisconnectedCPs(RemovdeConnections, unLoesKn)
+            disCPs = GetDisconnectedCPs(RemovedConnections, unLoesKn)
 
             ' Without a parent interface there are no freed points to rebuild.
             If disCPs IsNot Nothing Then
