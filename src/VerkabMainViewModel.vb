@@ -411,10 +411,10 @@ Public Class VerkabMainViewModel
         m_EventAggregator = eventaggregator
 
         m_SelectInTreeCommand = appSpace.GetCommand("TORRANOR_SelectInObjectTree")
-        Dim command As New Microsoft.Practices.Prism.Commands.DelegateCommand(Of Object)(AddressOf OnSelectInTree, AddressOf OnCanSelectInTree)
+        Dim command As New DelegateCommand(Of Object)(AddressOf OnSelectInTree, AddressOf OnCanSelectInTree)
         ' Adds this view model's command to the shared composite command. Its CanExecute is
         ' always True, so it never blocks the composite.
-        CType(m_AppSpace.GetCommand("TORRANOR_SelectInObjectTree"), Microsoft.Practices.Prism.Commands.CompositeCommand).RegisterCommand(command)
+        m_AppSpace.GetCommand("TORRANOR_SelectInObjectTree").RegisterCommand(command)
 
         m_CommandExpand = New DelegateCommand(Of Object)(AddressOf OnExpand)
         m_CommandNewView = New DelegateCommand(Of Object)(AddressOf OnNewView, AddressOf OnCanNewView)
