@@ -55,7 +55,7 @@ Partial Public Class TORRANORElementAssign
         End If
     End Sub
 
-    Private Sub lstElements_Drop_1(ByVal sender As System.Object, ByVal e As System.Windows.DragEventArgs)
+    Private Sub lstElements_Drop(ByVal sender As System.Object, ByVal e As System.Windows.DragEventArgs)
         ' Only the first dragged node is assigned. CType throws if it is not a PIDXNode.
         Dim entry As PIDXNode = CType(CType(e.Data.GetData(GetType(TreeNode())), TreeNode())(0), PIDXNode)
         If entry IsNot Nothing Then
@@ -68,7 +68,7 @@ Partial Public Class TORRANORElementAssign
         End If
     End Sub
 
-    Private Sub lstElements_DragOver_1(ByVal sender As Object, ByVal e As System.Windows.DragEventArgs)
+    Private Sub lstElements_DragOver(ByVal sender As Object, ByVal e As System.Windows.DragEventArgs)
         If Not e.Data.GetDataPresent(GetType(TreeNode())) Then
             e.Effects = DragDropEffects.None
         Else
