@@ -32,7 +32,7 @@ Partial Public Class NewGroupedView
 
     End Sub
 
-    Private Sub CreationPanel_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
+    Private Sub NewGroupedView_Loaded(sender As Object, e As RoutedEventArgs) Handles Me.Loaded
         Me.LoadObjectTypeRootGroups()
         Me.UpdateLayout()
         ' Only as a top-level window is the measured size fixed as its explicit size.
