@@ -51,9 +51,9 @@ Partial Public Class DependencyPanel
             ' The NAME_EXPR column of the full element row is preferred when it exists. Otherwise
             ' the Name from the connection row is used.
             If singleElement.Table.Columns.Contains("NAME_EXPR") Then
-                lst.Add(New ElementNode(CStr(item.Item("HID")), CStr(singleElement.Item("NAME_EXPR")), 0, Nothing, CType(item.Item("TYPE_UID"), Guid), m_AppSpace, m_ds))
+                lst.Add(New ElementNode(CStr(item.Item("HID")), CStr(singleElement.Item("NAME_EXPR")), ElementType.Element, Nothing, CType(item.Item("TYPE_UID"), Guid), m_AppSpace, m_ds))
             Else
-                lst.Add(New ElementNode(CStr(item.Item("HID")), CStr(item.Item("Name")), 0, Nothing, CType(item.Item("TYPE_UID"), Guid), m_AppSpace, m_ds))
+                lst.Add(New ElementNode(CStr(item.Item("HID")), CStr(item.Item("Name")), ElementType.Element, Nothing, CType(item.Item("TYPE_UID"), Guid), m_AppSpace, m_ds))
             End If
         Next
         Me.lvChildren.ItemsSource = lst
