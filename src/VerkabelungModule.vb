@@ -74,9 +74,9 @@ Public Class VerkabelungModule
             Dim dManager As TORRANORRegionManager = e.Region.RegionManager
 
             Select Case e.RegionName
-                Case "Verkabelung_Main"
+                Case Regions.Verkabelung_Main
                     AddMain(e)
-                Case "CPEdit"
+                Case Regions.CPEdit
                     AddCPEdit(e)
                 Case Regions.MainToolBar
                     AddButtonToMainToolbar(e.Region, m_AppSpace.GetCommand(Commands.Verkabelung_Reports), m_ShowReportsCommand)
@@ -92,13 +92,13 @@ Public Class VerkabelungModule
                         e.Region.Add(sep)
                     End If
                     AddButtonToObjectTree(e.Region, m_AppSpace.GetCommand(Commands.Verkabelung_Delete_Instance), m_DeleteInstanceCommand)
-                Case "Dependency_DEPPanel"
+                Case Regions.Dependency_DEPPanel
                     AddDependencyPanel(e)
-                Case "DependencyTree"
+                Case Regions.DependencyTree
                     AddDependencyTree(e)
-                Case "ElementAssigns"
+                Case Regions.ElementAssigns
                     dManager.AddControlToRegionStatic(Of ElementAssigns, ElementAssignsViewModel)(e, m_AppSpace)
-                Case "LIEGTree"
+                Case Regions.LIEGTree
                     dManager.AddControlToRegionStatic(Of LIEGTree, LIEGTreeViewModel)(e, m_AppSpace)
             End Select
         Catch ex As Exception
