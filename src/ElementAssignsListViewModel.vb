@@ -130,8 +130,7 @@ Public Class ElementAssignsListViewModel
         Try
 
             If m_SelectedElement IsNot Nothing Then
-                Dim tbl As DataTable = Nothing
-                tbl = DBLayerCPS.SelectStandardConnectedElements(m_ds, SelectedElementHID)
+                Dim tbl As DataTable = DBLayerCPS.SelectStandardConnectedElements(m_ds, SelectedElementHID)
                 If tbl IsNot Nothing AndAlso tbl.Rows.Count > 0 Then
                     AssignedElements = tbl.DefaultView
                 Else
@@ -246,7 +245,7 @@ Public Class ElementAssignsListViewModel
             Dim pidx = DataElements.SelectElement(m_ds, New HID(param("HID")), "")
             ' Navigation is handed to the object tree through the application command, and this
             ' view model does not change its own selection.
-            m_AppSpace.GetCommand("TORRANOR_SelectInObjectTree").Execute(New SingleEntryCommandParameter((pidx.HID), pidx.GUID, pidx))
+            m_AppSpace.GetCommand("TORRANOR_SelectInObjectTree").Execute(New SingleEntryCommandParameter(pidx.HID, pidx.GUID, pidx))
 
         End If
     End Sub
