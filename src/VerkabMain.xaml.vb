@@ -247,10 +247,9 @@ Public Class VerkabMain
                         Next
 
                         ' Aktualisiere containers: ElementNode.Parent.Childs(x) = ElementNode
-                        Dim currentTreeData As TreeData = m_ViewModel.TreeData
                         ' Rebuilding changes the node's children but not the displayed containers.
                         ' UpdateChildren pushes the new children into the tree view.
-                        currentTreeData.UpdateChildren(ParentElement)
+                        m_ViewModel.TreeData.UpdateChildren(ParentElement)
                     End If
                 Else
                     ' No device under the cursor: the new device is added as another tree, and the
@@ -412,8 +411,7 @@ Public Class VerkabMain
                 m_ViewModel.DisableAllInterfaces(Nothing, eNode)
 
                 ' Aktualisiere containers: ElementNode.Parent.Childs(x) = ElementNode
-                Dim senderTreeData As TreeData = CType(sender, VTreeView).Data
-                senderTreeData.UpdateChildren(eNode)
+                CType(sender, VTreeView).Data.UpdateChildren(eNode)
             ElseIf e.Data.GetDataPresent(GetType(ElementNode)) Then
                 Dim source As ElementNode = CType(e.Data.GetData(GetType(ElementNode)), ElementNode)
                 ' The sender is used as a ListView to find the row under the mouse. -1 means no
