@@ -537,7 +537,7 @@ Public Class VerkabMainViewModel
                 End If
 
                 Dim Rows As DataTable = ModuleLayers.CPS.DBLayerCPS.SelectInterfaceInstances(m_ds, Element.ID)
-                Dim ChildInterfaces As New List(Of ElementNode)
+                Dim ChildCPs As New List(Of ElementNode)
 
                 For Each Row As DataRow In Rows.Rows
                     Dim ChildElement As New ElementNode(Row.Item("UID").ToString, Row.Item("Name"), ElementType.Interface, Element, Guid.Empty, m_AppSpace, m_ds)
@@ -546,7 +546,7 @@ Public Class VerkabMainViewModel
                     For Each ChildRow As DataRow In ChildRows.Rows
                         If CPSelect Then
                             Dim CP As New ElementNode(ChildRow.Item("CP_UID").ToString, ChildRow.Item("Name"), ElementType.ConnectionPoint, ChildElement, Guid.Empty, m_AppSpace, m_ds)
-                            ChildInterfaces.Add(CP)
+                            ChildCPs.Add(CP)
                             ChildElement.AddChild(CP)
                         Else
                             ' Die Durchschalteports sollen nicht angezeigt werden
@@ -557,7 +557,7 @@ Public Class VerkabMainViewModel
                                     CPList(TreeData).Add(ChildRow.Item("CP_UID"))
 
                                     Dim CP As New ElementNode(ChildRow.Item("CP_UID").ToString, ChildRow.Item("Name"), ElementType.ConnectionPoint, ChildElement, Guid.Empty, m_AppSpace, m_ds)
-                                    ChildInterfaces.Add(CP)
+                                    ChildCPs.Add(CP)
                                     ChildElement.AddChild(CP)
                                 End If
                             End If
@@ -579,10 +579,10 @@ Public Class VerkabMainViewModel
                 Next
 
                 If ElementDepthLimit = 0 OrElse m_ActualElementDepth < ElementDepthLimit Then
-                    ' The list holds the connection-point nodes collected above. Their cables
-                    ' are followed only after all interfaces of this element are attached.
-                    For Each [Interface] As ElementNode In ChildInterfaces
-                        BuildTree([Interface], CPSelect, TreeData, ElementDepthLimit)
+                    ' The cables of the collected connection points are followed only after all
+                    ' interfaces of this element are attached.
+                    For Each CP As ElementNode In ChildCPs
+                        BuildTree(CP, CPSelect, TreeData, ElementDepthLimit)
                     Next
                 End If
 
